@@ -156,7 +156,7 @@ Module GenerujDokumenty
             ' The read result decides the destination folder. If the move throws, for example
             ' because a file with that name already exists there, the file stays in the watched
             ' folder and is read again on the next run.
-            If Wczytaj_Plik_JK_XML_rVAT(Plik.ToString, ___Dokumenty) Then
+            If Wczytaj_Plik_JK_XML_rVAT(File.ReadAllText(Plik.ToString), ___Dokumenty) Then
                 Try
                     System.IO.File.Move(Plik.ToString,
                                         JK_LastChar(JK_Rejestry.Rejestr_Odczytaj("Ścieżka do folderu plików XML wczytanych",
