@@ -42,7 +42,8 @@ Public Module Srodowisko
     End Sub
 
     ''' <summary>
-    ''' A fresh environment; the program's parameters point at its XML folders.
+    ''' A fresh environment; the program's parameters point at its XML folders and at a closed port
+    ''' for the API.
     ''' </summary>
     Public Sub Nowe_Srodowisko()
         Folder = Path.Combine(Path.GetTempPath(), "testy_jk", Guid.NewGuid.ToString("N"))
@@ -56,6 +57,7 @@ Public Module Srodowisko
         Ustaw("Ścieżka do folderu plików XML", Path.Combine(Folder, "xml"))
         Ustaw("Ścieżka do folderu plików XML wczytanych", Path.Combine(Folder, "wczytane"))
         Ustaw("Ścieżka do folderu plików XML błędnych", Path.Combine(Folder, "bledne"))
+        Ustaw("Adres serwera HTTP", "http://127.0.0.1:1/")
     End Sub
 
     Public Sub Ustaw(nazwa As String, wartosc As String)
@@ -146,3 +148,17 @@ Public Class Serwer_Api
         Proces.WaitForExit()
     End Sub
 End Class
+
+Public Module Czekanie
+    ''' <summary>
+    ''' Lets the windows' messages (timers among them) run until the condition holds or time is up.
+    ''' </summary>
+    Public Function Czekaj(warunek As Func(Of Boolean), sekundy As Integer) As Boolean
+        Dim koniec As Date = Now.AddSeconds(sekundy)
+        Do Until warunek() OrElse Now > koniec
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+        Return warunek()
+    End Function
+End Module
