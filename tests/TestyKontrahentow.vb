@@ -2,6 +2,7 @@ Public Class TestyKontrahentow
 
     Public Sub New()
         Nowe_Srodowisko()
+        Uruchom()
         W_Oknie(Sub() JK_Module_Optima.JK_CDN_Logowanie_OPT("KB;HA", Nothing, New CDNBase.Application, Module_OPT.JK_OPT_Login, False))
     End Sub
 
