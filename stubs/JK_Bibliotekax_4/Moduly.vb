@@ -43,7 +43,7 @@ Public Module JK_Module1
         If _Bledy_Do_Statusu Then Module_Form_Status.Form_Status_Dodaj_Opis(komunikat)
         If _Bledy_Do_Logu Then
             File.AppendAllText(Path.Combine(Module_Form_Status.Folder_Logow, Nazwa_Programu & "_bledy.log"),
-                               Now.ToString("yyyy-MM-dd HH:mm:ss") & "  " & Tekst & vbNewLine & ex.ToString & vbNewLine, Encoding.UTF8)
+                               Now.ToString("yyyy-MM-dd HH:mm:ss") & "  " & Tekst & vbNewLine & ex.ToString & vbNewLine, Module_Form_Status.Kodowanie)
         End If
     End Sub
 End Module
@@ -134,6 +134,8 @@ End Module
 ''' </summary>
 Public Module Module_Form_Status
 
+    Friend ReadOnly Kodowanie As New UTF8Encoding(False)
+
     Public ReadOnly Property Folder_Logow As String
         Get
             Dim folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "JK_Bibliotekax_4")
@@ -155,7 +157,7 @@ Public Module Module_Form_Status
             rodzaj = "[" & Opis(1) & "]"
             Opis = Opis.Substring(2)
         End If
-        File.AppendAllText(Plik_Logu, If(Bez_Daty, "", Now.ToString("yyyy-MM-dd HH:mm:ss") & " ") & rodzaj & If(Debug, " (debug) ", " ") & Opis & vbNewLine, Encoding.UTF8)
+        File.AppendAllText(Plik_Logu, If(Bez_Daty, "", Now.ToString("yyyy-MM-dd HH:mm:ss") & " ") & rodzaj & If(Debug, " (debug) ", " ") & Opis & vbNewLine, Kodowanie)
     End Sub
 
     Public Sub Form_Status_Dodaj_Opis_Debug(Opis As String, Optional Pogrubienie As Boolean = False, Optional Kolor As String = "",
