@@ -90,14 +90,16 @@ Public Class TestyOkna
     <Fact>
     Public Sub Minimalizacja_chowa_okno()
         Uruchom()
-        Using menedzer_okien As Process = Process.Start("openbox")
-            Threading.Thread.Sleep(1000)
+        Dim menedzer_okien As Process = Process.Start("openbox")
+        Try
+            Threading.Thread.Sleep(2000)
             W_Oknie(Sub()
                         Okno.WindowState = FormWindowState.Minimized
                         Assert.True(Czekaj(Function() Not Okno.Visible, 5))
                     End Sub)
+        Finally
             menedzer_okien.Kill()
-        End Using
+        End Try
     End Sub
 
     <Fact>
