@@ -45,6 +45,7 @@ Public Class Form1
             TSB_I_FZ.Enabled = False
 
         Else
+            __czas = (Timer3.Interval / 1000)
             TSB_I_PA.Enabled = True
 
             TSB_I_FS.Enabled = True

@@ -87,7 +87,7 @@ Module JK_OpisAnalityczny
             Dim listaWartosci_Wymiarow_ID As New List(Of String)
             ' Each field of the definition is one dimension; the WyyID values of all of them are
             ' pooled into a single list.
-            For i As Integer = 0 To dokumentWymiarowanyDefinicjaOpisuAnalitycznego.Fields.Count - 1
+            For i As Integer = 0 To If(IsNothing(dokumentWymiarowanyDefinicjaOpisuAnalitycznego), 0, dokumentWymiarowanyDefinicjaOpisuAnalitycznego.Fields.Count) - 1
 
 
                 Wymiar_Nazwa = NazwaWymiaru(DokumentWymiarowany, i)
@@ -162,7 +162,7 @@ Module JK_OpisAnalityczny
                     Wartosc = dokumentWymiarowanyWartosciPozycjiWymiaruAnalitycznego.Fields.Item("Key").Value.ToString
 
                     toks1 = Wartosc.Split("/")
-                    If toks2Lista.Contains("Dokument_" & toks1(2)) Then Exit For
+                    If toks2Lista.Contains("Dokument_" & toks1(2)) Then Return Wartosc
                     dokumentWymiarowanyWartosciPozycjiWymiaruAnalitycznego.MoveNext()
                 Next
             Else
@@ -175,12 +175,12 @@ Module JK_OpisAnalityczny
 
                     ' The string Lp is compared numerically with the Integer, and And evaluates
                     ' both sides, so a non-numeric segment throws even when the type differs. If
-                    ' nothing matches, the last key read is returned, not "".
-                    If toks2Lista.Contains("Pozycja_" & toks3(0)) And toks1(1) = Lp_Pozycji Then Exit For
+                    ' nothing matches, "" is returned.
+                    If toks2Lista.Contains("Pozycja_" & toks3(0)) And toks1(1) = Lp_Pozycji Then Return Wartosc
                     dokumentWymiarowanyWartosciPozycjiWymiaruAnalitycznego.MoveNext()
                 Next
             End If
-            Return Wartosc
+            Return ""
         End Function
         'od Wartośc wymiaru zwraca Numer (KeyValue)
 

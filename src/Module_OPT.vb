@@ -36,14 +36,19 @@ Public Module Module_OPT
         _Kontrahent_Domyslny.DokumentTozsamosci = _NumerPaszportu.Trim
 
 
-        ' With the extra-address option, only Dodatkowe is set. Country, street, postcode and city
-        ' keep their earlier values.
+        ' With the extra-address option, only Dodatkowe is filled and country, street, postcode and
+        ' city are cleared; without it, Dodatkowe is cleared, so no earlier call's address stays.
         If _czy_Dodatkowe = True Then
 
             _Kontrahent_Domyslny.Adres.Dodatkowe = _Dodatkowe.Trim
+            _Kontrahent_Domyslny.Adres.Kraj = ""
+            _Kontrahent_Domyslny.Adres.Ulica = ""
+            _Kontrahent_Domyslny.Adres.KodPocztowyZKreska = ""
+            _Kontrahent_Domyslny.Adres.Miasto = ""
 
         Else
 
+            _Kontrahent_Domyslny.Adres.Dodatkowe = ""
             _Kontrahent_Domyslny.Adres.Kraj = _Kraj.Trim
             _Kontrahent_Domyslny.Adres.Ulica = _Ulica.Trim
             _Kontrahent_Domyslny.Adres.KodPocztowyZKreska = _KodPocztowy.Trim

@@ -537,7 +537,7 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                                 ' The JSON body is assembled by concatenation. accountingId holds
                                 ' the ledger identifier, optimaNumber holds rVat.ID, and remarks
                                 ' is null. An empty reply is taken as a successful confirmation.
-                                Dim Czy_opis_URL_wyslany_Data As String = Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & dane_1.Rows(0).Item("VaN_IdentKsieg") & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":" & Chr(34) & rVat.ID & Chr(34) & "," & Chr(34) & "remarks" & Chr(34) & ":null}")
+                                Dim Czy_opis_URL_wyslany_Data As String = Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & System.Web.HttpUtility.JavaScriptStringEncode(dane_1.Rows(0).Item("VaN_IdentKsieg")) & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":" & Chr(34) & rVat.ID & Chr(34) & "," & Chr(34) & "remarks" & Chr(34) & ":null}")
                                 If Czy_opis_URL_wyslany_Data = "" Then
                                     JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("Zapisano potwierdzenie importu dokumentu: " & dok1.Identyfikator_Obcy_Dokumentu, False, "", False, False)
                                 End If
@@ -546,7 +546,7 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                                 JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & Komunikaty_duplikacji, False, "", False, False)
                                 ' On a duplicate, accountingId is sent as the quoted string
                                 ' "null", while optimaNumber is a JSON null.
-                                Dim aa2 As String = Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & Komunikaty_duplikacji & Chr(34) & "}")
+                                Dim aa2 As String = Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & System.Web.HttpUtility.JavaScriptStringEncode(Komunikaty_duplikacji) & Chr(34) & "}")
                                 JK_Bibliotekax_4.Module_JK_Funkcje.Pause()
                             End If
                         End With
@@ -556,10 +556,10 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                         If IsNothing(ex.InnerException) = False Then
                             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! " & vbNewLine & ex.Message & vbNewLine & ex.InnerException.Message, False, "", False, False)
                             JK_Bibliotekax_4.Module_Form_StatusTree.Form_StatusTree_Opis_Zmien(1, Nothing, 2, -1, 20, False, 1)
-                            Dim zz2 As String = Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! " & ex.Message & "   " & ex.InnerException.Message & Chr(34) & "}")
+                            Dim zz2 As String = Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! " & System.Web.HttpUtility.JavaScriptStringEncode(ex.Message & "   " & ex.InnerException.Message) & Chr(34) & "}")
                         Else
                             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! " & vbNewLine & ex.Message, False, "", False, False)
-                            Dim zz2 As String = Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! " & ex.Message & Chr(34) & "}")
+                            Dim zz2 As String = Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! " & System.Web.HttpUtility.JavaScriptStringEncode(ex.Message) & Chr(34) & "}")
                         End If
                     End Try
 
@@ -657,8 +657,10 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                 .Telefon = DokVAT.Podmiot.Adres.Telefon
                 .Email = DokVAT.Podmiot.Adres.Email
                 ' The category goes to the sales or the purchase slot depending on the register
-                ' type. An empty or unknown code throws, which leads to the placeholder.
-                If DokVAT.TypRejestru = JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class._TypRejestru.Sprzedaz Then
+                ' type. An empty code leaves both unset; an unknown one throws, which leads to the
+                ' placeholder.
+                If DokVAT.Podmiot.Kategoria.Trim = "" Then
+                ElseIf DokVAT.TypRejestru = JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class._TypRejestru.Sprzedaz Then
                     .Kategoria = sesja_KNT.CreateObject("CDN.Kategorie").Item(" Kat_KodSzczegol = '" & Tekst_SQL(DokVAT.Podmiot.Kategoria) & "' ")
                 Else
                     .KategoriaZak = sesja_KNT.CreateObject("CDN.Kategorie").Item(" Kat_KodSzczegol = '" & Tekst_SQL(DokVAT.Podmiot.Kategoria) & "' ")

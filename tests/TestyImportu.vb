@@ -69,6 +69,13 @@ Public Class TestyImportu
     End Sub
 
     <Fact>
+    Public Sub Opis_pozycji_bez_klucza_o_jej_Lp_nie_dostaje_klucza_innej_pozycji()
+        Dim vat As New CDNRVAT.VAT
+        vat.Elementy.AddNew()
+        Assert.Equal("", New JK_OpisAnalityczny.OpisAnalityczny_class().WartoscPozycji_by_Typ_Lp(vat, JK_OpisAnalityczny.OpisAnalityczny_class.Typ_Pozycji_Opisu_Enum.Pozycja_Netto, 2))
+    End Sub
+
+    <Fact>
     Public Sub Kontrahent_po_kodzie_nowy_z_GLN_albo_nieokreslony()
         Plik_Xml("a.xml", Dokumenty(
             Dokument(1, "<Platnik><Akronim>ALFA</Akronim><NipE>5260250274</NipE></Platnik>"),
@@ -79,22 +86,23 @@ Public Class TestyImportu
         Wykonaj_Teraz()
         Dim gln As DataRow = Wiersze("Knt_KntId, Knt_GLN, Knt_KatZakID", "CDN.Kontrahenci", "Knt_Kod = '5901'").Single
         Assert.Equal({"5901", "3"}, {gln("Knt_GLN").ToString, gln("Knt_KatZakID").ToString})
-        Assert.Equal({"FZ/1 2 Alfa Sp. z o.o.", "FZ/2 1 Bez NIP", "FZ/3 1 Bez kategorii", "FZ/4 " & gln("Knt_KntId") & " Sklep"},
+        Dim bez_kategorii As DataRow = Wiersze("Knt_KntId", "CDN.Kontrahenci", "Knt_Kod = 'NOWY'").Single
+        Assert.Equal({"FZ/1 2 Alfa Sp. z o.o.", "FZ/2 1 Bez NIP", "FZ/3 " & bez_kategorii("Knt_KntId") & " Bez kategorii", "FZ/4 " & gln("Knt_KntId") & " Sklep"},
                      Zapisy().Select(Function(w) w("VaN_Dokument") & " " & w("VaN_PodID") & " " & w("VaN_PodNazwa1")))
-        Assert.Empty(Wiersze("Knt_Kod", "CDN.Kontrahenci", "Knt_Kod = 'NOWY'"))
     End Sub
 
     <Fact>
     Public Sub Duplikat_i_dokument_z_bledem_wracaja_z_uwagami()
-        Using api As New Serwer_Api("tajny", Dokumenty(Dokument(501), Dokument(502, "<Waluta>XYZ</Waluta>")))
-            Plik_Xml("a.xml", Dokumenty(Dokument(501)))
+        Dim numer As String = "<NrDokumentu>FZ ""501""</NrDokumentu>"
+        Using api As New Serwer_Api("tajny", Dokumenty(Dokument(501, numer), Dokument(502, "<Waluta>X""Y</Waluta>")))
+            Plik_Xml("a.xml", Dokumenty(Dokument(501, numer)))
             Uruchom()
             Wykonaj_Teraz()
             Assert.Equal("ZAKUP/1", Zapisy().Single()("VaN_IdentKsieg"))
             Dim raporty() As String = api.Raporty()
             Assert.Equal(3, raporty.Length)
-            Assert.StartsWith("updateInvoice/502 {""accountingId"":""null"",""optimaNumber"":null,""remarks"":""Błąd generowania zapisu VAT! Nie odnaleziono obiektu: WNa_Symbol='XYZ'", raporty(1))
-            Assert.Equal("updateInvoice/501 {""accountingId"":""null"",""optimaNumber"":null,""remarks"":""Błąd generowania zapisu VAT! - duplikacja z dokumentem(ami): ZAKUP/1 (FZ/501)""}", raporty(2))
+            Assert.Equal("updateInvoice/502 {""accountingId"":""null"",""optimaNumber"":null,""remarks"":""Błąd generowania zapisu VAT! Nie odnaleziono obiektu: WNa_Symbol=\u0027X\""Y\u0027""}", raporty(1))
+            Assert.Equal("updateInvoice/501 {""accountingId"":""null"",""optimaNumber"":null,""remarks"":""Błąd generowania zapisu VAT! - duplikacja z dokumentem(ami): ZAKUP/1 (FZ \""501\"")""}", raporty(2))
         End Using
     End Sub
 

@@ -27,7 +27,8 @@ Public Class TestyKontrahentow
             Assert.Equal("Prosta 5", kontrahent.Adres.Ulica)
         Next
         Assert.Equal("Wybrany", Dodaj(True, True, "X", "", "Wybrany").Nazwa1)
-        Assert.Equal("piętro 2", Module_OPT.JK_OPT_Uzyj_KNT_Nieokreslony(True, "piętro 2", "", "", "", "Inny", "", "", "", "", "", "", "", "").Adres.Dodatkowe)
+        Dim inny As CDNHeal.Kontrahent = Module_OPT.JK_OPT_Uzyj_KNT_Nieokreslony(True, "piętro 2", "", "", "", "Inny", "", "", "", "", "", "", "", "")
+        Assert.Equal({"piętro 2", ""}, {inny.Adres.Dodatkowe, inny.Adres.Ulica})
         Assert.Equal(liczba_kontrahentow, Wiersze("Knt_Kod", "CDN.Kontrahenci").Length)
         Assert.Contains("Błędny NIP: 1234567890", Log())
     End Sub

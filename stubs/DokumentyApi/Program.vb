@@ -1,6 +1,6 @@
 ' Stand-in that replaces the document API (the program's HTTP server for documents, which can't
 ' be had), built on HttpListener: POST .../xml serves the <Dokument> elements of the XML files in
-' a folder, PUT .../updateInvoice/<IdDokumentu> records the report in a reports file.
+' a folder, PUT .../updateInvoice/<IdDokumentu> records the report (a JSON body) in a reports file.
 Module Program
 
     Private Klucz As String
@@ -82,6 +82,8 @@ Module Program
                 Odpowiedz(Kontekst.Response, 401, Nothing)
             ElseIf Id = "" OrElse Not WszystkieDokumenty().Any(Function(d) IdDokumentu(d) = Id) Then
                 Odpowiedz(Kontekst.Response, 404, Nothing)
+            ElseIf Not JsonPoprawny(Cialo) Then
+                Odpowiedz(Kontekst.Response, 400, Nothing)
             Else
                 Dim Linia As String = "updateInvoice/" & Id & " " & Cialo.Replace(vbCr, " ").Replace(vbLf, " ")
                 Console.WriteLine(Linia)
@@ -96,6 +98,15 @@ Module Program
 
     Private Function KluczPoprawny(Zadanie As HttpListenerRequest) As Boolean
         Return Zadanie.Headers("ApiKey") = Klucz
+    End Function
+
+    Private Function JsonPoprawny(Cialo As String) As Boolean
+        Try
+            Call New Web.Script.Serialization.JavaScriptSerializer().DeserializeObject(Cialo)
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
     End Function
 
     Private Function IdDokumentu(Dokument As XmlElement) As String
