@@ -104,7 +104,7 @@ Public Class Form1
 
     Private Sub timer3_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer3.Tick
 
-        Dim a As String = TSL_Status.Text
+        Dim Stary_Status As String = TSL_Status.Text
 
 
         Me.Refresh()
@@ -121,7 +121,7 @@ Public Class Form1
             Label_kolejne.Visible = True
             __czas = (Timer3.Interval / 1000)
         End If
-        TSL_Status.Text = a
+        TSL_Status.Text = Stary_Status
 
     End Sub
 

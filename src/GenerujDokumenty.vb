@@ -131,12 +131,12 @@ Module GenerujDokumenty
         ' carried over.
         ___Dokumenty = New JK_Bibliotekax_4.JK_Struktury.Dokumenty_VAT_Class
 
-        Dim Json As String = Pobieranie_Danych_XML_Z_Curl(ApiKey,
-                                                  Adres_serwera_HTTP & "xml", "", "")
+        Dim Dane_XML As String = Pobieranie_Danych_XML_Z_Curl(ApiKey,
+                                                      Adres_serwera_HTTP & "xml", "", "")
         ' A blank response, which includes a failed call, skips the API source, but the folder is
         ' still read.
-        If Json.Trim <> "" Then
-            Wczytaj_Plik_JK_XML_rVAT(Json, ___Dokumenty)
+        If Dane_XML.Trim <> "" Then
+            Wczytaj_Plik_JK_XML_rVAT(Dane_XML, ___Dokumenty)
         End If
 
 

@@ -22,7 +22,7 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
     ''' Parses XML text, not a file path, because LoadXml takes the content itself. Returns True
     ''' only when the whole text was read without an exception.
     ''' </summary>
-    Public Function Wczytaj_Plik_JK_XML_rVAT(ByVal _Plik As String, ByRef _dokumenty As JK_Bibliotekax_4.JK_Struktury.Dokumenty_VAT_Class) As Boolean
+    Public Function Wczytaj_Plik_JK_XML_rVAT(ByVal _Tekst_XML As String, ByRef _dokumenty As JK_Bibliotekax_4.JK_Struktury.Dokumenty_VAT_Class) As Boolean
         Dim Odczytano_Plik As Boolean = False
         Try
             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis(Form1.TSL_Status.Text, False, "", False, False)
@@ -31,7 +31,7 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
             Dim wczytywanie_XML_All As New System.Xml.XmlDataDocument()
             ' With no resolver, external DTDs and entities are not fetched while loading.
             wczytywanie_XML_All.XmlResolver = Nothing
-            wczytywanie_XML_All.LoadXml(_Plik)
+            wczytywanie_XML_All.LoadXml(_Tekst_XML)
             For Each node_XML1 As System.Xml.XmlNode In wczytywanie_XML_All.ChildNodes
                 If node_XML1.Name = "Dokumenty" Then
                     Dim ldok_vat1 As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class
@@ -370,15 +370,15 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                                 rVat.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='przelew'")
                             End Try
 
-                            Dim kurs_walut As CDNHeal.Waluta
+                            Dim waluta As CDNHeal.Waluta
                             ' The currency is looked up by symbol. An unknown symbol throws and
                             ' the document fails. The same currency is used for the document, for
                             ' VAT and for OSS.
-                            kurs_walut = JK_OPT_Sesja.CreateObject("CDN.Waluty").Item("WNa_Symbol='" & Tekst_SQL(dok1.Waluta) & "'")
+                            waluta = JK_OPT_Sesja.CreateObject("CDN.Waluty").Item("WNa_Symbol='" & Tekst_SQL(dok1.Waluta) & "'")
 
-                            rVat.Waluta = kurs_walut
-                            rVat.WalutaDoVAT = kurs_walut
-                            rVat.WalutaOSS = kurs_walut
+                            rVat.Waluta = waluta
+                            rVat.WalutaDoVAT = waluta
+                            rVat.WalutaOSS = waluta
 
                             ' The OSS country comes from the NIP prefix. Only when that prefix is
                             ' empty and the transaction is OSS is it derived from the address
@@ -392,7 +392,7 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
 
                             rVat.PrzeliczPoZmianieWaluty("FormaPlatnosci")
 
-                            Dim pwk1 As Object = JK_OPT_Sesja.CreateObject("CDN.TypyKursowWalut").item("Wku_WkuID = 1")
+                            Dim typ_kursu_walut As Object = JK_OPT_Sesja.CreateObject("CDN.TypyKursowWalut").item("Wku_WkuID = 1")
 
                             .Termin = CDate(dok1.Termin)
 
@@ -490,21 +490,21 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                                         Try
                                             If poz1.Wymiary.Count > 0 Then
                                                 JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#SDodaję opisy analityczne...", False, "", False, False)
-                                                Dim attr_ob As New JK_OpisAnalityczny.OpisAnalityczny_class
+                                                Dim opis_ob As New JK_OpisAnalityczny.OpisAnalityczny_class
                                                 ' Analytic descriptions are attached to the still
                                                 ' unsaved rVat through the dimensioned document
                                                 ' interface, so they are saved with the entry at the
                                                 ' session Save.
                                                 Dim dokument As CDNOSAY.IDokumentWymiarowany = rVat
                                                 Dim A_Lista_wymiarow As New List(Of JK_OpisAnalityczny.OpisAnalityczny_class.Wymiar_Wartosc_Class)
-                                                For Each atr As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class.Pozycja.Wymiar_Class In poz1.Wymiary
-                                                    JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis_Debug("ID=" & atr.ID & " , WymiarKod = " & attr_ob.Lista_Wymiarow_OPT_oddaj_KodWymiaru(atr.ID) & " , Wartosc = " & atr.Wartosc, False, "", False)
-                                                    A_Lista_wymiarow.Add(New JK_OpisAnalityczny.OpisAnalityczny_class.Wymiar_Wartosc_Class With {.WymiarID = atr.ID, .WymiarKod = attr_ob.Lista_Wymiarow_OPT_oddaj_KodWymiaru(atr.ID), .Wartosc = atr.Wartosc})
+                                                For Each wymiar As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class.Pozycja.Wymiar_Class In poz1.Wymiary
+                                                    JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis_Debug("ID=" & wymiar.ID & " , WymiarKod = " & opis_ob.Lista_Wymiarow_OPT_oddaj_KodWymiaru(wymiar.ID) & " , Wartosc = " & wymiar.Wartosc, False, "", False)
+                                                    A_Lista_wymiarow.Add(New JK_OpisAnalityczny.OpisAnalityczny_class.Wymiar_Wartosc_Class With {.WymiarID = wymiar.ID, .WymiarKod = opis_ob.Lista_Wymiarow_OPT_oddaj_KodWymiaru(wymiar.ID), .Wartosc = wymiar.Wartosc})
                                                 Next
                                                 ' The description covers 100 percent of the net
                                                 ' value of position pozycja_numer, split across all
                                                 ' dimensions listed for that position.
-                                                attr_ob.Dodaj_Opis_procentowy_by_WymiarID(dokument, A_Lista_wymiarow, JK_OpisAnalityczny.OpisAnalityczny_class.Typ_Pozycji_Opisu_Enum.Pozycja_Netto, 100, pozycja_numer)
+                                                opis_ob.Dodaj_Opis_procentowy_by_WymiarID(dokument, A_Lista_wymiarow, JK_OpisAnalityczny.OpisAnalityczny_class.Typ_Pozycji_Opisu_Enum.Pozycja_Netto, 100, pozycja_numer)
                                                 JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#SDodano opisy analityczne.", False, "", False, False)
                                             End If
                                         Catch ex As Exception
@@ -593,8 +593,8 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
     ''' </summary>
     Public Function Dodaj_KNT(DokVAT As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class) As CDNHeal.Kontrahent
         Dim NIP_GLN As String
-        Dim Kontrahent_KNT_rindmr As CDNHeal.Kontrahent = New CDNHeal.Kontrahent
-        Kontrahent_KNT_rindmr = Nothing
+        Dim Kontrahent_KNT As CDNHeal.Kontrahent = New CDNHeal.Kontrahent
+        Kontrahent_KNT = Nothing
         ' NIP_GLN is built before Nip_Kraj is filled from the address country below, so that
         ' country never enters NIP_GLN. For example, an empty Nip_Kraj with Nip "1234" gives
         ' "1234", which has 4 characters and takes the GLN branch.
@@ -603,8 +603,8 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
         Try
             sesja_KNT = Module_OPT.JK_OPT_Login.CreateSession
             Podmioty = sesja_KNT.CreateObject("CDN.Kontrahenci")
-            Kontrahent_KNT_rindmr = Podmioty.addNew()
-            With Kontrahent_KNT_rindmr
+            Kontrahent_KNT = Podmioty.addNew()
+            With Kontrahent_KNT
                 .Export = DokVAT.RodzajTransakcji
                 If DokVAT.Podmiot.Nip_Kraj.Trim = "" And DokVAT.Podmiot.Adres.Kraj.Trim <> "" Then
                     DokVAT.Podmiot.Nip_Kraj = DokVAT.Podmiot.Adres.Kraj
@@ -671,16 +671,16 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
 
                 ' The counterparty is re-read by code from the saved session and returned in place
                 ' of the new object.
-                Kontrahent_KNT_rindmr = sesja_KNT.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & Tekst_SQL(.Akronim) & "'")
+                Kontrahent_KNT = sesja_KNT.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & Tekst_SQL(.Akronim) & "'")
 
             End With
 
         Catch ex As Exception
             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta: " & DokVAT.Podmiot.Nazwa.ToString & " , NIP: " & NIP_GLN & "|Użyję kontrahenta: !NIEOKREŚLONY! ||" & ex.Message, False, "", False, False)
-            Kontrahent_KNT_rindmr = Uzyj_KNT_Nieokreslony_Local(Kontrahent_KNT_rindmr, DokVAT.Podmiot)
+            Kontrahent_KNT = Uzyj_KNT_Nieokreslony_Local(Kontrahent_KNT, DokVAT.Podmiot)
         End Try
 
-        Return Kontrahent_KNT_rindmr
+        Return Kontrahent_KNT
     End Function
 
     ''' <summary>
