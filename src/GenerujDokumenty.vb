@@ -44,12 +44,8 @@ Module GenerujDokumenty
         Dim WebResp As WebResponse
 
 
-        Dim Request_String As String
-
         Dim ReadStream As StreamReader
 
-
-        Dim Response As String
 
         Try
 
@@ -69,9 +65,7 @@ Module GenerujDokumenty
             End If
             WebReq.Headers.Add("ApiKey", _Api_Key)
 
-            Request_String = _Json
-
-            ByteArray = Text.Encoding.UTF8.GetBytes(Request_String)
+            ByteArray = Text.Encoding.UTF8.GetBytes(_Json)
             ' ContentLength counts UTF-8 bytes, not characters (for example, "ą" is 2 bytes), and
             ' it must be set before GetRequestStream.
             WebReq.ContentLength = ByteArray.Length
@@ -86,14 +80,13 @@ Module GenerujDokumenty
 
             ReadStream = New StreamReader(ResponseStream)
 
-            Response = ReadStream.ReadToEnd
+            Odpowiedz = ReadStream.ReadToEnd
 
             TempStream.Close()
 
             ReadStream.Close()
 
             WebResp.Close()
-            Odpowiedz = Response
         Catch ex As System.Net.WebException
             Form_Status_Dodaj_Opis("#CBłąd! :" & ex.Message)
             Odpowiedz = ""

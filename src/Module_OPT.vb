@@ -14,7 +14,7 @@ Public Module Module_OPT
     ''' </summary>
     Public Function JK_OPT_Uzyj_KNT_Nieokreslony(ByVal _czy_Dodatkowe As Boolean, ByVal _Dodatkowe As String, ByVal _Akronim As String, ByVal _NIP_Kraj As String, ByVal _NIP As String, ByVal _Nazwa As String, ByVal _KodPocztowy As String, ByVal _Miasto As String, ByVal _Ulica As String, ByVal _Telefon1 As String, ByVal _Telefon2 As String, ByVal _eMail As String, ByVal _NumerPaszportu As String, ByVal _Kraj As String)
 
-        Dim _Kontrahent_Domyslny As New KontrahentClass
+        Dim _Kontrahent_Domyslny As KontrahentClass
         ' The generic record is looked up by code once and cached in this module field, so every
         ' later call receives the same object and overwrites the values from the previous call.
         If IsNothing(JK_OPT_Nieokreslony) = True Then JK_OPT_Nieokreslony = JK_OPT_Login.CreateSession.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & "!NIEOKREŚLONY!" & "'")
@@ -64,7 +64,7 @@ Public Module Module_OPT
 
     Public Function JK_OPT_Dodaj_KNT(ByVal _czy_Nieokreslony As Boolean, ByVal _czy_Dodatkowe As Boolean, ByVal _Dodatkowe As String, ByVal _Akronim As String, ByVal _NIP_Kraj As String, ByVal _NIP As String, ByVal _Nazwa As String, ByVal _KodPocztowy As String, ByVal _Miasto As String, ByVal _Ulica As String, ByVal _Telefon1 As String, ByVal _Telefon2 As String, ByVal _eMail As String, ByVal _NumerPaszportu As String, ByVal _Kraj As String)
 
-        Dim _Kontrahent_Domyslny As New KontrahentClass
+        Dim _Kontrahent_Domyslny As KontrahentClass
 
         If _czy_Nieokreslony = True Then
 
@@ -127,7 +127,7 @@ Public Module Module_OPT
 
                         ' Reloads the saved customer by acronym, doubling apostrophes so they stay
                         ' inside the quoted filter. A saved acronym "O'Neil" becomes "O''Neil".
-                        _Kontrahent_Domyslny = _Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & CStr(_Kontrahent_Domyslny.Akronim).Replace("'", "''") & "'")
+                        _Kontrahent_Domyslny = _Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & _Kontrahent_Domyslny.Akronim.Replace("'", "''") & "'")
 
                     End If
 

@@ -49,7 +49,7 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                                             ' Empty child elements are skipped, so those fields
                                             ' keep their defaults. An Adres element whose children
                                             ' are all empty is skipped as well.
-                                            If node_XML4.InnerText.Trim.Trim() = "" Then Continue For
+                                            If node_XML4.InnerText.Trim = "" Then Continue For
                                             Select Case node_XML4.Name.Trim.ToUpper
                                                 ' Akronim and Kod both set Kod, and whichever comes
                                                 ' later wins.
@@ -132,12 +132,11 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                                     Case "DataOpe".Trim.ToUpper : ldok_vat1.DataOperacji = CDate(node_XML3.InnerText)
                                     Case "DataWys".Trim.ToUpper : ldok_vat1.DataWystawienia = CDate(node_XML3.InnerText)
                                     Case "DataWaluty".Trim.ToUpper : ldok_vat1.DataKursu = CDate(node_XML3.InnerText)
-                                    Case "DataWaluty".Trim.ToUpper : ldok_vat1.DataKursu = CDate(node_XML3.InnerText)
                                     ' The dot is replaced by a comma before conversion, so the
                                     ' conversion relies on a current culture with a comma decimal
                                     ' separator. For example, "4.2875" becomes "4,2875".
                                     Case "Waluta_Kurs".Trim.ToUpper : ldok_vat1.KursLicznik = CType(node_XML3.InnerText.Replace(".", ","), Double)
-                                    Case "Termin".Trim.Trim.ToUpper : ldok_vat1.Termin = CDate(node_XML3.InnerText)
+                                    Case "Termin".Trim.ToUpper : ldok_vat1.Termin = CDate(node_XML3.InnerText)
                                     ' RozliczacVat7 is accepted so that it does not fall into Case
                                     ' Else, but its value is not stored.
                                     Case "RozliczacVat7".Trim.ToUpper
@@ -249,7 +248,6 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                                         Next
                                     ' Unknown elements are not stored.
                                     Case Else
-                                        Dim name1 As Object = node_XML3.Name.Trim.ToUpper
                                         JK_Bibliotekax_4.Module_JK_Funkcje.Pause()
                                 End Select
                             Next
@@ -301,7 +299,7 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                         JK_OPT_Sesja = Module_OPT.JK_OPT_Login.CreateSession()
                         Dim rVat As CDNRVAT.VAT = JK_OPT_Sesja.CreateObject("CDN.RejestryVat").AddNew
 
-                        Dim kt As CDNHeal.Kontrahent = New CDNHeal.Kontrahent
+                        Dim kt As CDNHeal.Kontrahent = Nothing
                         Try
                             ' A NIP of 1 to 4 characters is treated as a GLN and matched exactly
                             ' on Knt_GLN. A longer NIP matches any counterparty whose Knt_Nip
@@ -332,8 +330,8 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                             .Podmiot = kt
                             ' NipE is copied only when it is longer than 5 characters, so short
                             ' GLN-style identifiers are not written as the entry's NIP.
-                            If CType(kt, CDNHeal.IKontrahent).NipE.Length > 5 Then
-                                .NipE = CType(kt, CDNHeal.IKontrahent).NipE
+                            If kt.NipE.Length > 5 Then
+                                .NipE = kt.NipE
                             End If
 
                             ' The counterparty email goes into the additional address field of the
@@ -459,10 +457,10 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                                         Velement.Kat2Opis = poz1.Kategoria2_Opis
                                     End If
 
-                                    Velement.Odliczenia = CType(poz1.Odliczenia, Int32)
-                                    Velement.RodzajZakupu = CType(poz1.RodzajZakupu, Int32)
+                                    Velement.Odliczenia = poz1.Odliczenia
+                                    Velement.RodzajZakupu = poz1.RodzajZakupu
                                     Velement.Stawka = CType(poz1.StawkaVAT, Double)
-                                    Velement.Flaga = CType(poz1.StawkaVAT_Flaga, Int32)
+                                    Velement.Flaga = poz1.StawkaVAT_Flaga
 
                                     ' Netto documents fill Netto and VAT, and Brutto documents
                                     ' fill Brutto and VAT. In both cases the amounts are in the
@@ -546,7 +544,7 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                                 JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & Komunikaty_duplikacji, False, "", False, False)
                                 ' On a duplicate, accountingId is sent as the quoted string
                                 ' "null", while optimaNumber is a JSON null.
-                                Dim aa2 As String = Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & System.Web.HttpUtility.JavaScriptStringEncode(Komunikaty_duplikacji) & Chr(34) & "}")
+                                Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & System.Web.HttpUtility.JavaScriptStringEncode(Komunikaty_duplikacji) & Chr(34) & "}")
                                 JK_Bibliotekax_4.Module_JK_Funkcje.Pause()
                             End If
                         End With
@@ -556,10 +554,10 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
                         If IsNothing(ex.InnerException) = False Then
                             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! " & vbNewLine & ex.Message & vbNewLine & ex.InnerException.Message, False, "", False, False)
                             JK_Bibliotekax_4.Module_Form_StatusTree.Form_StatusTree_Opis_Zmien(1, Nothing, 2, -1, 20, False, 1)
-                            Dim zz2 As String = Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! " & System.Web.HttpUtility.JavaScriptStringEncode(ex.Message & "   " & ex.InnerException.Message) & Chr(34) & "}")
+                            Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! " & System.Web.HttpUtility.JavaScriptStringEncode(ex.Message & "   " & ex.InnerException.Message) & Chr(34) & "}")
                         Else
                             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! " & vbNewLine & ex.Message, False, "", False, False)
-                            Dim zz2 As String = Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! " & System.Web.HttpUtility.JavaScriptStringEncode(ex.Message) & Chr(34) & "}")
+                            Pobieranie_Danych_XML_Z_Curl(ApiKey, Adres_serwera_HTTP & "updateInvoice", dok1.Identyfikator_Obcy_Dokumentu, "{" & Chr(34) & "accountingId" & Chr(34) & ":" & Chr(34) & "null" & Chr(34) & "," & Chr(34) & "optimaNumber" & Chr(34) & ":null," & Chr(34) & "remarks" & Chr(34) & ":" & Chr(34) & "Błąd generowania zapisu VAT! " & System.Web.HttpUtility.JavaScriptStringEncode(ex.Message) & Chr(34) & "}")
                         End If
                     End Try
 
@@ -593,8 +591,7 @@ Module Module_Wczytaj_Plik_JK_XML_rVAT
     ''' </summary>
     Public Function Dodaj_KNT(DokVAT As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class) As CDNHeal.Kontrahent
         Dim NIP_GLN As String
-        Dim Kontrahent_KNT As CDNHeal.Kontrahent = New CDNHeal.Kontrahent
-        Kontrahent_KNT = Nothing
+        Dim Kontrahent_KNT As CDNHeal.Kontrahent = Nothing
         ' NIP_GLN is built before Nip_Kraj is filled from the address country below, so that
         ' country never enters NIP_GLN. For example, an empty Nip_Kraj with Nip "1234" gives
         ' "1234", which has 4 characters and takes the GLN branch.
